@@ -1,0 +1,8 @@
+''' <summary>
+''' There is no As clause, so the underlying type is Integer, unlike the Byte enums here.
+''' </summary>
+Public Enum ToolLoosening
+    Enabled
+    Disabled
+    OnlyOnNok
+End Enum
