@@ -200,7 +200,7 @@ Public Module ProtocolOperation
             End Function
 
             Public Function PacketState(buffer As System.Collections.Generic.IList(Of Byte)) As Reactive.WindowState Implements IPacketizer.PacketState
-                Return Reactive.WindowState.Rejected
+                Return Reactive.WindowState.Invalid
             End Function
         End Class
 

@@ -6,4 +6,6 @@ Public Enum ToolKind As Byte
     Click
     Digital
     Battery
+    ' The "NO TOOL" entry of the tool list; 4, after the kinds above.
+    None
 End Enum

@@ -5,4 +5,6 @@ Public Enum ToolLoosening
     Enabled
     Disabled
     OnlyOnNok
+    ' The default of a new job; 3, after the members above.
+    TrueTorque
 End Enum

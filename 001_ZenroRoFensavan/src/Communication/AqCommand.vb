@@ -1,7 +1,7 @@
 Namespace Communication
 Public Module AqCommand
 
-    Public Function FromData(ByVal data As Byte()) As Byte()
+    Public Function FromData(ByVal ParamArray data As Byte()) As Byte()
         If data Is Nothing Then Throw New ArgumentNullException("data")
         ' The frame is the data plus 5 bytes: a 4-byte header, the data from offset 4, and one
         ' trailing byte. One data byte gives a 6-byte frame.
