@@ -58,6 +58,15 @@ Public Class ControllerServer
         Return bound
     End Function
 
+    ''' <summary>How many connections are subscribed to results now.</summary>
+    Public ReadOnly Property SubscriberCount As Integer
+        Get
+            SyncLock _connections
+                Return _connections.Where(Function(c) c.Subscribed).Count()
+            End SyncLock
+        End Get
+    End Property
+
     ''' <summary>Answers the UDP find request (0x88) on ip:4545, to the sender only.</summary>
     Public Sub StartFind(ip As IPAddress)
         _udp = New UdpClient(New IPEndPoint(ip, 4545))

@@ -58,7 +58,7 @@ Namespace Communication
                                          End Sub) _
                                      .Repeat _
                                      .Where(Function(t As Tuple(Of IPEndPoint, Byte())) _
-                                                _packetizer.PacketState(t.Item2) = WindowState.Window _
+                                                _packetizer.PacketState(t.Item2) = WindowState.Complete _
                                                     AndAlso t.Item2(4) = &H89 _
                                                     AndAlso t.Item2(5) = &HB) _
                                      .Select(Function(t As Tuple(Of IPEndPoint, Byte())) _

@@ -153,7 +153,7 @@ Partial Public NotInheritable Class Device
       Select Case toolProperties.Kind
         Case ToolKind.Air
           Call ReplaceToolIfDifferent(Of ParameterInfo.Air)(parameter)
-        Case ToolKind.None, ToolKind.NutRunner
+        Case ToolKind.None, ToolKind.Battery, ToolKind.Click
           Dim click = TryCast(parameter.Data, ParameterInfo.Click)
           If click IsNot Nothing Then
             ' Existing click data is kept when its kind already matches, so its settings survive.

@@ -7,7 +7,7 @@ Namespace Model
     ''' <summary>
     ''' An editable job. Every setter raises PropertyChanged only when the value actually changes.
     ''' </summary>
-    Public NotInheritable Class Job
+    Partial Public NotInheritable Class Job
         Implements INotifyPropertyChanged
         Implements ICopyable(Of Job)
         Implements Fensavan.INamed

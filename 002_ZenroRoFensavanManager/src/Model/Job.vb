@@ -1,5 +1,5 @@
 Namespace Model
-Public NotInheritable Class Job
+Partial Public NotInheritable Class Job
     Inherits ObservableObject
 
     Public Sub New()

@@ -34,7 +34,7 @@ Namespace View
         ''' </summary>
         Public ReadOnly Property SelectedColumns As IEnumerable(Of String)
             Get
-                Return _columns.Where(Function(sc) sc.Selection).Select(Function(sc) sc.Value)
+                Return _columns.Where(Function(sc) sc.Selected).Select(Function(sc) sc.Value)
             End Get
         End Property
 

@@ -6,6 +6,7 @@ Imports ZenroRo.Fensavan.Manager.ViewModel
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Reactive
+Imports System.Reactive.Linq
 Imports ZenroRo.Fensavan.Manager.Model
 Imports ZenroRo.UI
 
@@ -148,6 +149,9 @@ Namespace View
 
             Dim jobMapper As New JobMapper()
             ' One mapper builds every job operation in this run.
+            ' Task tool and data go through ClickDigitalMapper (click, battery, digital) or AirMapper.
+            Dim clickDigitalMapper As New ClickDigitalMapper()
+            Dim airMapper As New AirMapper()
             If _vm.Direction = SyncDirection.Write Then
                 ' Answering No cancels the whole write. Yes writes every selected task except
                 ' those with validation errors.
@@ -172,7 +176,11 @@ Namespace View
                     Function(param As Integer, i1 As Integer)
                         ' Task numbers are 1-based and the device collection is 0-based.
                         Dim parameter As Model.Parameter = _vm.Device.Parameters(param - 1)
-                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of Unit))(New FensavanOperationStatus(100 * i1 \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Writing task {0}.", param + 1)), New NameWriteOperation(NameField.Parameter, CByte(param), parameter.Name))
+                        ' As with the jobs, the tool and data are written first and then the name.
+                        Dim dataOp As IProtocolOperation(Of Unit) = parameter.Data.Match(Of IProtocolOperation(Of Unit))(Function(a) airMapper.CreateWriteOperation(a, CByte(param)),
+                            Function(c) clickDigitalMapper.CreateWriteOperation(Tuple.Create(Of ToolInfo, ParameterInfo)(parameter.Tool, c), CByte(param)),
+                            Function(d) clickDigitalMapper.CreateWriteOperation(Tuple.Create(Of ToolInfo, ParameterInfo)(parameter.Tool, d), CByte(param)))
+                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of Unit))(New FensavanOperationStatus(100 * i1 \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Writing task {0}.", param)), ProtocolOperation.Concat(Of Unit)(dataOp, New NameWriteOperation(NameField.Parameter, CByte(param), parameter.Name)))
                     End Function))
                 ' Job steps are numbered after the tasks, which keeps progress rising across both
                 ' groups. Each job writes its settings first and then its name.
@@ -197,9 +205,14 @@ Namespace View
                 Dim parameterOp As IProtocolOperation(Of Either(Of FensavanOperationStatus, ReadData)) = ProtocolOperation.Concat(Enumerable.Select(Of Integer, Tuple(Of FensavanOperationStatus, IProtocolOperation(Of ReadData)))(parameters,
                     Function(param As Integer, i1 As Integer)
                         Dim parameter As Model.Parameter = _vm.Device.Parameters(param - 1)
+                        ' The task's current data picks the mapper: air data comes from AirMapper
+                        ' and keeps the task's tool, the other kinds come with their tool.
+                        Dim dataOp As IProtocolOperation(Of ReadData) = If(TypeOf parameter.Data Is ParameterInfo.Air,
+                            ProtocolOperation.Select(Of ParameterInfo.Air, ReadData)(airMapper.CreateReadOperation(CByte(param)), Function(a As ParameterInfo.Air) ReadData.Make(parameter, Tuple.Create(Of ToolInfo, ParameterInfo)(parameter.Tool, a))),
+                            ProtocolOperation.Select(Of Tuple(Of ToolInfo, ParameterInfo), ReadData)(clickDigitalMapper.CreateReadOperation(CByte(param)), Function(t As Tuple(Of ToolInfo, ParameterInfo)) ReadData.Make(parameter, t)))
                         ' Each name result is wrapped with its task model, so the handler knows
                         ' which task to rename.
-                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of ReadData))(New FensavanOperationStatus(100 * i1 \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Reading task {0}.", CObj(param + 1))), ProtocolOperation.Select(Of String, ReadData)(New NameReadOperation(NameField.Parameter, CByte(param)), Function(n As String) ReadData.Make(parameter, n)))
+                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of ReadData))(New FensavanOperationStatus(100 * i1 \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Reading task {0}.", CObj(param))), ProtocolOperation.Concat(Of ReadData)(dataOp, ProtocolOperation.Select(Of String, ReadData)(New NameReadOperation(NameField.Parameter, CByte(param)), Function(n As String) ReadData.Make(parameter, n))))
                     End Function))
                 Dim jobOp As IProtocolOperation(Of Either(Of FensavanOperationStatus, ReadData)) = ProtocolOperation.Concat(parameterOp, ProtocolOperation.Concat(Enumerable.Select(jobs,
                     Function(job As Integer, i As Integer)
@@ -214,6 +227,12 @@ Namespace View
                     ' A Left status from the qualifier read passes through as progress. A Right
                     ' value becomes a StatusValue for the handler below.
                     readOperation = ProtocolOperation.Concat(jobOp, ProtocolOperation.Select(Of Either(Of FensavanOperationStatus, QualifierStatus), Either(Of FensavanOperationStatus, ReadData))(New QualifierStatusReadOperation(), Function(e As Either(Of FensavanOperationStatus, QualifierStatus)) e.Switch(Of Either(Of FensavanOperationStatus, ReadData))(Function(l As FensavanOperationStatus) Either(Of FensavanOperationStatus, ReadData).Left(l), Function(r As QualifierStatus) Either(Of FensavanOperationStatus, ReadData).Right(ReadData.Make(r)))))
+                    ' The controller's 16 tool slots follow as one QualifierTool; empty slots
+                    ' (ToolKind.None) are left out, as the device keeps its own "NO TOOL" entry.
+                    Dim toolMapper As New ToolInfoMapper()
+                    Dim toolOp As IProtocolOperation(Of ReadData) = ProtocolOperation.Transform(Of Tuple(Of ToolKind, ToolInfo), ReadData)(ProtocolOperation.Concat(Enumerable.Select(Enumerable.Range(0, 16), Function(i As Integer) CType(toolMapper.CreateReadOperation(CByte(i)), IProtocolOperation(Of Tuple(Of ToolKind, ToolInfo))))),
+                        Function(o As IObservable(Of Tuple(Of ToolKind, ToolInfo))) o.Where(Function(t) t.Item1 <> ToolKind.None).Select(Function(t) New ToolSelectionInfo(t.Item2, t.Item1)).ToList().Select(Function(l) ReadData.Make(l)))
+                    readOperation = ProtocolOperation.Concat(readOperation, ProtocolOperation.Select(Of ReadData, Either(Of FensavanOperationStatus, ReadData))(toolOp, Function(r As ReadData) Either(Of FensavanOperationStatus, ReadData).Right(r)))
                 End If
 
                 ' This handler receives each ReadData result and applies it to the model. Each

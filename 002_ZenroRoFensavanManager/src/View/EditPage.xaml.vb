@@ -113,9 +113,6 @@ Partial Friend Class EditPage
     End Sub
 
 	#Region "TreeViewItem Expander Behavior"
-	Private WithEvents sbParams As TreeViewItem
-	Private WithEvents sbJobs As TreeViewItem
-	Private WithEvents sbStatus As TreeViewItem
 
     Private Sub sbParams_Expanded(sender As Object, e As RoutedEventArgs) Handles sbParams.Expanded
 		' Expansion changes made while the page is still loading must not collapse the other
@@ -150,7 +147,5 @@ Partial Friend Class EditPage
     End Sub
 	#End Region
 
-	Private WithEvents tiParams As ParameterEditView
-	Private WithEvents tiJobs As JobEditView
 End Class
 End Namespace

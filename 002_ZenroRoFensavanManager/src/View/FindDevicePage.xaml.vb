@@ -185,10 +185,5 @@ Partial Friend Class FindDevicePage
 		End If
 	End Sub
 
-	Private WithEvents txtIp0 As FilteredTextBox
-	Private WithEvents txtIp1 As FilteredTextBox
-	Private WithEvents txtIp2 As FilteredTextBox
-	Private WithEvents txtIp3 As FilteredTextBox
-	Private WithEvents txtPort As FilteredTextBox
 End Class
 End Namespace

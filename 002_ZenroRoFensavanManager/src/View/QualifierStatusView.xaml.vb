@@ -33,18 +33,19 @@ Partial Friend Class QualifierStatusView
 
     Private Sub ExecuteReadStatus(sender As Object, e As ExecutedRoutedEventArgs)
         ' A finished read replaces Device.Status with the value from the device.
-        _app.RunOperationWithStatus(New Fensavan.Communication.QualifierStatusReadOperation, True, Sub(value) _app.Device.Status = value)
+        _app.RunOperationWithStatus(New Fensavan.QualifierStatusReadOperation, True, Sub(value) _app.Device.Status = value)
     End Sub
 
     Private Sub ExecuteWriteStatus(sender As Object, e As ExecutedRoutedEventArgs)
         ' Status values from the write are passed on as the Left side of an Either with Unit.
-        _app.RunOperationWithStatus(ProtocolOperation.Transform(New Fensavan.Communication.QualifierStatusWriteOperation(_app.Device.Status), Function(o) o.Select(Function(v) Either(Of Fensavan.Communication.FensavanOperationStatus, System.Reactive.Unit).Left(v))), False)
+        _app.RunOperationWithStatus(ProtocolOperation.Transform(New Fensavan.QualifierStatusWriteOperation(_app.Device.Status), Function(o) o.Select(Function(v) Either(Of Fensavan.Communication.FensavanOperationStatus, System.Reactive.Unit).Left(v))), False)
     End Sub
 
     Private Sub SetTimeNow(sender As Object, e As RoutedEventArgs)
         ' Without a device or a status there is nothing to reset, so the click does nothing.
         If _app.Device IsNot Nothing AndAlso _app.Device.Status IsNot Nothing Then
             _app.Device.Status.TimeOffset = TimeSpan.Zero
+            CurrentTime = Date.Now
         End If
     End Sub
 End Class

@@ -55,10 +55,10 @@ Namespace ZenroRo.Reactive.Communication
             Catch ex As OperationCanceledException
                 Return
             End Try
+            Dim failure As Exception = Nothing
             Try
                 Await Connect()
                 Enter(operation)
-                Dim failure As Exception = Nothing
                 Dim finished As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
                 Using execution = operation.Execute(New Methods(Me, operation)).Subscribe(
                         AddressOf obs.OnNext,
@@ -73,13 +73,15 @@ Namespace ZenroRo.Reactive.Communication
                 Dim send As Func(Of Byte(), CancellationToken, Task(Of Byte())) = Function(c, ct) SendCommandAsync(operation, c, ct)
                 Await operation.Shutdown(send).ForEachAsync(AddressOf obs.OnNext)
                 Leave(operation)
-                If failure IsNot Nothing Then obs.OnError(failure) Else obs.OnCompleted()
             Catch ex As Exception
                 Leave(operation)
-                obs.OnError(ex)
+                failure = ex
             Finally
                 _queue.Release()
             End Try
+            ' The queue is free before the observer hears the end, so disposing the transceiver
+            ' from there does not wait on this operation.
+            If failure IsNot Nothing Then obs.OnError(failure) Else obs.OnCompleted()
         End Function
 
         Private Function Connect() As Task
@@ -202,6 +204,9 @@ Namespace ZenroRo.Reactive.Communication
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            ' A running operation's Shutdown (for example an unsubscribe) goes out before the
+            ' connection closes.
+            If _queue.Wait(TimeSpan.FromSeconds(5)) Then _queue.Release()
             _io.Dispose()
         End Sub
 

@@ -1,0 +1,7 @@
+''' <summary>
+''' Read all from the controller, or write all to it.
+''' </summary>
+Public Enum SyncDirection
+  Read
+  Write
+End Enum
