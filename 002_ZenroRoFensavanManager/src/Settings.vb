@@ -29,6 +29,11 @@ Friend NotInheritable Class Settings
     End Property
 
     ''' <summary>
+    ''' Where the find request is sent; the broadcast address by default.
+    ''' </summary>
+    Public Property FindAddress As Net.IPAddress = Net.IPAddress.Broadcast
+
+    ''' <summary>
     ''' Puts the file at the top of the recent list, dropping an older entry for the same file.
     ''' </summary>
     Public Sub AddRecentDevice(fileName As String, address As DeviceAddress)
@@ -51,6 +56,7 @@ Friend NotInheritable Class Settings
         For Each elm In root.Elements("ResultColumn")
             settings._resultColumns.Add(elm.Value)
         Next
+        If root.Element("FindAddress") IsNot Nothing Then settings.FindAddress = Net.IPAddress.Parse(root.Element("FindAddress").Value)
         Return settings
     End Function
 
@@ -58,7 +64,8 @@ Friend NotInheritable Class Settings
         Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
         Dim root As New XElement("Settings",
             _recentDevices.Select(Function(r) New XElement("RecentDevice", New XAttribute("FileName", r.FileName), If(r.Address Is Nothing, Nothing, New XAttribute("Address", r.Address)))),
-            _resultColumns.Select(Function(c) New XElement("ResultColumn", c)))
+            _resultColumns.Select(Function(c) New XElement("ResultColumn", c)),
+            New XElement("FindAddress", FindAddress.ToString()))
         root.Save(FilePath)
     End Sub
 End Class

@@ -25,6 +25,11 @@ Namespace Communication
 
     Private ReadOnly _duration As TimeSpan
 
+    ''' <summary>
+    ''' Where the request goes: the broadcast address unless the settings name another.
+    ''' </summary>
+    Public Property Target As IPAddress = IPAddress.Broadcast
+
     Public Sub New()
       Me.New(TimeSpan.FromSeconds(10))
     End Sub
@@ -45,7 +50,7 @@ Namespace Communication
                                  ' same time cannot bind the port.
                                  Dim client As New UdpClient(4545, AddressFamily.InterNetwork)
                                  Dim cmd = AqCommand.FromCommand(&H88)
-                                 Dim point As New IPEndPoint(IPAddress.Broadcast, 4545)
+                                 Dim point As New IPEndPoint(Target, 4545)
 
                                  ' Defer plus Repeat starts a fresh BeginReceive after each
                                  ' datagram, so receiving goes on one packet at a time.

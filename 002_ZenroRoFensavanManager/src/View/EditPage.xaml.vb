@@ -103,6 +103,39 @@ Partial Friend Class EditPage
 		dlg.ShowDialog()
     End Sub
 
+    Private Sub ExecuteRenameTool(sender As Object, e As ExecutedRoutedEventArgs)
+		' Renames the tool of the task chosen in the task form.
+		Dim tool = CType(tiParams.DataContext, ParameterEditViewModel).CurrentParameter.Value.Tool
+		Dim vm = New ToolEditViewModel(tool.Name)
+		Dim win = New ToolEditWindow(vm) With {.Owner = Window.GetWindow(Me)}
+		If Not win.ShowDialog() OrElse String.Equals(vm.NewName, vm.OldName, StringComparison.Ordinal) Then Return
+		' The controller keeps its tools in 16 slots (0 to 15), as Read all reads them. Device.Tools
+		' keeps no slot numbers (task tools come first, empty slots are left out), so the slot and
+		' kind of the tool's address and channel are read from the controller.
+		Dim mapper As New ToolInfoMapper()
+		Dim slot = -1, kind = ToolKind.None, i = 0
+		_app.RunOperation("Reading tools.", ProtocolOperation.Concat(Of Tuple(Of ToolKind, ToolInfo))(Enumerable.Range(0, 16).Select(Function(n) mapper.CreateReadOperation(CByte(n)))), True,
+			Sub(t)
+				If t.Item1 <> ToolKind.None AndAlso t.Item2.XbeeAddress = tool.XbeeAddress AndAlso t.Item2.XbeeChannel = tool.XbeeChannel Then slot = i : kind = t.Item1
+				i += 1
+			End Sub)
+		If slot < 0 Then
+			MessageBox.Show("The tool was not found on the device.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+			Return
+		End If
+		Dim renamed = New ToolInfo()
+		tool.CopyTo(renamed)
+		renamed.Name = vm.NewName
+		' Once written, every entry of the device's tool list with this address and channel, and
+		' the task's own tool, take the new name.
+		_app.RunOperation("Writing tool.", mapper.CreateWriteOperation(Tuple.Create(kind, renamed), CByte(slot)), False,
+			Sub(u)
+				For Each t In _app.Device.Tools.Concat({tool}).Where(Function(x) x.XbeeAddress = tool.XbeeAddress AndAlso x.XbeeChannel = tool.XbeeChannel)
+					t.Name = vm.NewName
+				Next
+			End Sub)
+    End Sub
+
     Private Sub StartLogging(sender As Object,e As RoutedEventArgs)
 
 		' The subscription operation is passed as a function, so it starts only when the view

@@ -118,7 +118,7 @@ Partial Friend Class FindDevicePage
 	End Sub
 
 	Private Sub FindEthernet(sender As Object, e As RoutedEventArgs)
-		NavigationService.Navigate(New DeviceSearchPage(New DeviceSearchViewModel()))
+		NavigationService.Navigate(New DeviceSearchPage(New DeviceSearchViewModel(_app.Settings.FindAddress)))
 	End Sub
 
 	Private Sub ConnectEthernet(sender As Object, e As RoutedEventArgs)

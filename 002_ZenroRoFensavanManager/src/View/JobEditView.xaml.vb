@@ -213,6 +213,10 @@ Namespace View
                 scrParameters.ScrollToEnd()
         End Sub
 
+        Private Sub cmbLoosening_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
+            If cmbLoosening.SelectedValue IsNot Nothing Then TrySetLoosening(CType(cmbLoosening.SelectedValue, ToolLoosening))
+        End Sub
+
         Private Sub TrySetLoosening(value As ToolLoosening)
             If _vm Is Nothing OrElse _vm.CurrentJob Is Nothing OrElse _
                 _vm.CurrentJob.Value Is Nothing Then Return

@@ -18,10 +18,10 @@ Friend NotInheritable Class DeviceSearchViewModel
     Private _searchError As String
     Private _devicesFound As New ObservableCollection(Of FoundDevice)
 
-    Public Sub New()
+    Public Sub New(findAddress As Net.IPAddress)
         ' ObserveOnDispatcher binds to the dispatcher of the constructing thread, so build this on
         ' the UI thread. Finally clears IsSearching on completion, on error and on disposal.
-        _searchOperation = New Communication.AqFindOperation().Execute().
+        _searchOperation = New Communication.AqFindOperation() With {.Target = findAddress}.Execute().
             ObserveOnDispatcher().
             Finally(Sub() Me.IsSearching = False).
             Subscribe(AddressOf Me.OnDeviceFound,
