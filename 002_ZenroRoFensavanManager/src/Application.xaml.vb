@@ -33,6 +33,8 @@ Partial Friend Class Application
         Settings = Settings.Load()
         Dim win As New NavigationWindow()
         win.Title = PathHelper.MessageBoxTitle
+        ' Pages move on with their own buttons; Back onto the edit page after Change device crashes.
+        win.ShowsNavigationUI = False
         win.Navigate(CreateFindDevicePage())
         win.Show()
     End Sub
