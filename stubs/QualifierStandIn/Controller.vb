@@ -233,8 +233,9 @@ Public Class Controller
 
     ''' <summary>A Fensavan text frame: 20-char header, data, NUL.</summary>
     Public Shared Function FensavanFrame(mid As Integer, revision As Integer, data As String, Optional noAck As Boolean = False) As Byte()
-        Dim text As String = (20 + data.Length).ToString("0000") & mid.ToString("0000") & revision.ToString("000") & If(noAck, "1", "0") & "0000    " & data
-        Return Encoding.ASCII.GetBytes(text & ChrW(0))
+        Dim frame As Byte() = FensavanCommand.FromCommand(mid, revision, data)
+        If noAck Then frame(11) = AscW("1"c)
+        Return frame
     End Function
 
 End Class

@@ -13,11 +13,18 @@ Public Module FensavanCommand
     ''' "00200060003000000    " followed by a NUL, 21 bytes in all.
     ''' </summary>
     Public Function FromCommand(ByVal mid As Integer, ByVal revision As Integer) As Byte()
+        Return FromCommand(mid, revision, String.Empty)
+    End Function
+
+    ''' <summary>
+    ''' The header followed by the data; the length counts the data too.
+    ''' </summary>
+    Public Function FromCommand(ByVal mid As Integer, ByVal revision As Integer, ByVal data As String) As Byte()
         ' Length, MID and revision, then the ack flag, station, spindle and spare fields.
-        Dim header As String = String.Format(CultureInfo.InvariantCulture, "{0:0000}{1:0000}{2:000}" & "0" & "00" & "00" & "    ", 20, mid, revision)
-        ' One byte more than the header: the last stays 0, the NUL terminator.
-        Dim frame(header.Length) As Byte
-        System.Text.Encoding.ASCII.GetBytes(header, 0, header.Length, frame, 0)
+        Dim text As String = String.Format(CultureInfo.InvariantCulture, "{0:0000}{1:0000}{2:000}" & "0" & "00" & "00" & "    ", 20 + data.Length, mid, revision) & data
+        ' One byte more than the text: the last stays 0, the NUL terminator.
+        Dim frame(text.Length) As Byte
+        System.Text.Encoding.ASCII.GetBytes(text, 0, text.Length, frame, 0)
         Return frame
     End Function
 

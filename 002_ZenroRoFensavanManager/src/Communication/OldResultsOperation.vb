@@ -34,7 +34,8 @@ Namespace Communication
       Do
         Dim percent = If(latest = 0, 0, CInt(100L * (latest - id) \ latest))
         o.OnNext(Either(Of FensavanOperationStatus, TighteningResult).Left(New FensavanOperationStatus(percent, If(id = 0, "Reading the latest result.", String.Format(CultureInfo.CurrentCulture, "Reading result {0}.", id)))))
-        Dim reply = New FensavanCommandOverlay(Await methods.SendCommand(OldResultRequest(id), token))
+        Dim request = FensavanCommand.FromCommand(64, 3, id.ToString("0000000000", CultureInfo.InvariantCulture))
+        Dim reply = New FensavanCommandOverlay(Await methods.SendCommand(request, token))
         If reply.Mid <> 65 Then Exit Do
         Dim result = TighteningResult.ParseFensavanOldResultRev3(reply)
         o.OnNext(Either(Of FensavanOperationStatus, TighteningResult).Right(result))
@@ -46,19 +47,6 @@ Namespace Communication
         id -= 1UI
       Loop
       Await methods.SendCommand(FensavanCommand.FromCommand(3, 1), token)
-    End Function
-
-    ''' <summary>
-    ''' MID 64 revision 3 with the 10-digit tightening ID as data; the length field counts the data.
-    ''' </summary>
-    Private Shared Function OldResultRequest(id As UInteger) As Byte()
-      Dim data = id.ToString("0000000000", CultureInfo.InvariantCulture)
-      Dim header = FensavanCommand.FromCommand(64, 3)
-      Dim frame(header.Length + data.Length - 1) As Byte
-      Array.Copy(header, frame, header.Length - 1)
-      frame.SetString(0, 4, (header.Length - 1 + data.Length).ToString("0000", CultureInfo.InvariantCulture))
-      frame.SetString(header.Length - 1, data.Length, data)
-      Return frame
     End Function
   End Class
 End Namespace
