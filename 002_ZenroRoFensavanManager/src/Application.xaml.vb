@@ -33,10 +33,19 @@ Partial Friend Class Application
         Settings = Settings.Load()
         Dim win As New NavigationWindow()
         win.Title = PathHelper.MessageBoxTitle
-        ' Pages move on with their own buttons; Back onto the edit page after Change device crashes.
+        ' Pages move on with their own buttons.
         win.ShowsNavigationUI = False
+        AddHandler win.Navigating, AddressOf Window_Navigating
         win.Navigate(CreateFindDevicePage())
         win.Show()
+    End Sub
+
+    ''' <summary>
+    ''' Back and Forward by key or mouse may not bring back a page while no device is open: the
+    ''' edit and results pages need one.
+    ''' </summary>
+    Private Sub Window_Navigating(sender As Object, e As NavigatingCancelEventArgs)
+        If Device Is Nothing AndAlso (e.NavigationMode = NavigationMode.Back OrElse e.NavigationMode = NavigationMode.Forward) Then e.Cancel = True
     End Sub
 
     Private Sub Application_Exit(sender As Object, e As ExitEventArgs) Handles Me.Exit

@@ -75,19 +75,6 @@ Public Class Controller
         End SyncLock
     End Function
 
-    ''' <summary>The 14-byte ToolInfoMapper payload of tool slot 0-15.</summary>
-    Public ReadOnly Property Tools As Byte()()
-        Get
-            Return _tools
-        End Get
-    End Property
-
-    Public ReadOnly Property Results As List(Of TighteningRecord)
-        Get
-            Return _results
-        End Get
-    End Property
-
     Private Shared Function ToolBytes(kind As ToolKind, address As String, channel As Byte, name As String) As Byte()
         Dim data(13) As Byte
         data(0) = kind
@@ -283,6 +270,11 @@ Public Class TighteningRecord
 
     Private Shared ReadOnly Rev3Fields As FensavanField() = {I4, I2, S25, S25, I4, I3, I2, I5, I4, I4, B, B3, I1, I1, I1, I1, I1, I1, I1, U10, D6, D6, D6, D6, I5, I5, I5, I5, I5, I5, I5, I3, I3, I3, D6, D6, D6, D6, D6, D6, U10, I5, I5, S14, DT, DT, S25, I1, I2}
     Private Shared ReadOnly OldRev3Fields As FensavanField() = {U10, S25, I4, I3, I2, I5, I4, I4, B, B3, I1, I1, I1, I1, I1, I1, I1, U10, D6, I5, I5, I3, D6, D6, I5, I5, S14, DT, I1, I2}
+
+    ''' <summary>Whether torque and angle fit their result fields (6 and 5 digits, not negative).</summary>
+    Public Shared Function Fits(torque As Decimal, angle As Integer) As Boolean
+        Return D6.Format(torque).Length = 6 AndAlso I5.Format(angle).Length = 5
+    End Function
 
     ''' <summary>Data of MID 61 revision 3 (49 indexed fields).</summary>
     Public Function Rev3Data() As String

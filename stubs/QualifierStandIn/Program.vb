@@ -26,13 +26,15 @@ Module Program
                 If words.Length = 0 Then Continue Do
                 If words(0) = "quit" Then Exit Do
                 Try
-                    If words(0) = "tighten" AndAlso words.Length = 4 Then
-                        Dim r As TighteningRecord = controller.Tighten(Integer.Parse(words(1), CultureInfo.InvariantCulture), Decimal.Parse(words(2), CultureInfo.InvariantCulture), Integer.Parse(words(3), CultureInfo.InvariantCulture))
-                        Console.WriteLine("result {0}: task {1} torque {2} angle {3} {4}", r.TighteningId, r.ParameterId, r.Torque, r.Angle, If(r.Ok, "OK", "NOK"))
-                    Else
-                        Console.WriteLine("usage: tighten <task> <torque> <angle> | quit")
-                    End If
-                Catch ex As FormatException
+                    If words(0) <> "tighten" OrElse words.Length <> 4 Then Throw New FormatException()
+                    Dim task As Integer = Integer.Parse(words(1), CultureInfo.InvariantCulture)
+                    Dim torque As Decimal = Decimal.Parse(words(2), CultureInfo.InvariantCulture)
+                    Dim angle As Integer = Integer.Parse(words(3), CultureInfo.InvariantCulture)
+                    ' A value too wide for its result field would break the frame.
+                    If Not TighteningRecord.Fits(torque, angle) Then Throw New FormatException()
+                    Dim r As TighteningRecord = controller.Tighten(task, torque, angle)
+                    Console.WriteLine("result {0}: task {1} torque {2} angle {3} {4}", r.TighteningId, r.ParameterId, r.Torque, r.Angle, If(r.Ok, "OK", "NOK"))
+                Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                     Console.WriteLine("usage: tighten <task> <torque> <angle> | quit")
                 End Try
             Loop

@@ -7,7 +7,5 @@ Namespace ZenroRo.Reactive
         Invalid
         ''' <summary>A whole packet.</summary>
         Complete
-        ''' <summary>Another name for Invalid, as ProtocolOperation's NeverPacketizer calls it.</summary>
-        Rejected = Invalid
     End Enum
 End Namespace

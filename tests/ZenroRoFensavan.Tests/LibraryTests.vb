@@ -1,4 +1,5 @@
 Imports System.Reactive.Linq
+Imports System.Reactive.Threading.Tasks
 Imports ZenroRo.Fensavan.Manager.Communication
 
 ''' <summary>The protocol library's jobs, run against the controller stand-in.</summary>
@@ -122,6 +123,16 @@ Public Class LibraryTests
 
             subscription.Dispose()
             WaitUntil(Function() standIn.Server.SubscriberCount = 0)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ResultSubscriptionEndsWithAnErrorWhenTheControllerClosesTheConnection()
+        Using standIn As New StandIn(), session = standIn.Connect()
+            Dim ending = session.PerformOperationAsync(New TighteningResultSubscriptionOperation()).LastOrDefaultAsync().ToTask()
+            WaitUntil(Function() standIn.Server.SubscriberCount = 1)
+            standIn.Server.Stop()
+            Assert.ThrowsAny(Of Exception)(Function() ending.Wait(TimeSpan.FromSeconds(10)))
         End Using
     End Sub
 

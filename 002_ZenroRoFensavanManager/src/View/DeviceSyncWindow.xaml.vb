@@ -177,10 +177,12 @@ Namespace View
                         ' Task numbers are 1-based and the device collection is 0-based.
                         Dim parameter As Model.Parameter = _vm.Device.Parameters(param - 1)
                         ' As with the jobs, the tool and data are written first and then the name.
-                        Dim dataOp As IProtocolOperation(Of Unit) = parameter.Data.Match(Of IProtocolOperation(Of Unit))(Function(a) airMapper.CreateWriteOperation(a, CByte(param)),
+                        ' A task with no tool ("NO TOOL" or never set: address "0000") writes its name only.
+                        Dim nameOp As IProtocolOperation(Of Unit) = New NameWriteOperation(NameField.Parameter, CByte(param), parameter.Name)
+                        Dim dataOp As IProtocolOperation(Of Unit) = If(parameter.Tool.XbeeAddress = "0000", Nothing, parameter.Data.Match(Of IProtocolOperation(Of Unit))(Function(a) airMapper.CreateWriteOperation(a, CByte(param)),
                             Function(c) clickDigitalMapper.CreateWriteOperation(Tuple.Create(Of ToolInfo, ParameterInfo)(parameter.Tool, c), CByte(param)),
-                            Function(d) clickDigitalMapper.CreateWriteOperation(Tuple.Create(Of ToolInfo, ParameterInfo)(parameter.Tool, d), CByte(param)))
-                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of Unit))(New FensavanOperationStatus(100 * i1 \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Writing task {0}.", param)), ProtocolOperation.Concat(Of Unit)(dataOp, New NameWriteOperation(NameField.Parameter, CByte(param), parameter.Name)))
+                            Function(d) clickDigitalMapper.CreateWriteOperation(Tuple.Create(Of ToolInfo, ParameterInfo)(parameter.Tool, d), CByte(param))))
+                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of Unit))(New FensavanOperationStatus(100 * i1 \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Writing task {0}.", param)), If(dataOp Is Nothing, nameOp, ProtocolOperation.Concat(Of Unit)(dataOp, nameOp)))
                     End Function))
                 ' Job steps are numbered after the tasks, which keeps progress rising across both
                 ' groups. Each job writes its settings first and then its name.

@@ -108,7 +108,8 @@ Partial Friend Class EditPage
 		Dim tool = CType(tiParams.DataContext, ParameterEditViewModel).CurrentParameter.Value.Tool
 		Dim vm = New ToolEditViewModel(tool.Name)
 		Dim win = New ToolEditWindow(vm) With {.Owner = Window.GetWindow(Me)}
-		If Not win.ShowDialog() OrElse String.Equals(vm.NewName, vm.OldName, StringComparison.Ordinal) Then Return
+		' The controller keeps 1 to 8 characters; an empty name counts as Cancel.
+		If Not win.ShowDialog() OrElse String.IsNullOrEmpty(vm.NewName) OrElse String.Equals(vm.NewName, vm.OldName, StringComparison.Ordinal) Then Return
 		' The controller keeps its tools in 16 slots (0 to 15), as Read all reads them. Device.Tools
 		' keeps no slot numbers (task tools come first, empty slots are left out), so the slot and
 		' kind of the tool's address and channel are read from the controller.

@@ -113,6 +113,10 @@ Namespace View
             _vm.Resume()
         End Sub
 
+        Private Sub ClearError(sender As Object, e As RoutedEventArgs)
+            _vm.ClearError()
+        End Sub
+
         Private Sub GoToEdit(sender As Object, e As RoutedEventArgs)
             NavigationService.GoBack()
         End Sub

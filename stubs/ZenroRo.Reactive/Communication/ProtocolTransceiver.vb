@@ -25,6 +25,8 @@ Namespace ZenroRo.Reactive.Communication
         Private _packetizer As Packetizer
         Private _connect As Task
         Private _closed As Exception
+        ''' <summary>Set once with the error that ended the connection.</summary>
+        Private ReadOnly _closing As New TaskCompletionSource(Of Exception)(TaskCreationOptions.RunContinuationsAsynchronously)
 
         Private NotInheritable Class PendingCommand
             Public Command As Byte()
@@ -68,7 +70,9 @@ Namespace ZenroRo.Reactive.Communication
                         End Sub,
                         Sub() finished.TrySetResult(True)),
                       registration = token.Register(Sub() finished.TrySetResult(True))
-                    Await finished.Task
+                    ' An operation that only waits on unsolicited packets ends with the connection.
+                    Await Task.WhenAny(finished.Task, _closing.Task)
+                    If Not finished.Task.IsCompleted Then Throw _closing.Task.Result
                 End Using
                 Dim send As Func(Of Byte(), CancellationToken, Task(Of Byte())) = Function(c, ct) SendCommandAsync(operation, c, ct)
                 Await operation.Shutdown(send).ForEachAsync(AddressOf obs.OnNext)
@@ -119,6 +123,7 @@ Namespace ZenroRo.Reactive.Communication
             End Try
             SyncLock _gate
                 _closed = failure
+                _closing.TrySetResult(failure)
                 For Each p In _pending
                     p.Reply.TrySetException(failure)
                 Next
