@@ -24,7 +24,6 @@ Namespace ZenroRo.Reactive.Communication
         Private ReadOnly _unsolicited As New Subject(Of Byte())
         Private _packetizer As Packetizer
         Private _connect As Task
-        Private _closed As Exception
         ''' <summary>Set once with the error that ended the connection.</summary>
         Private ReadOnly _closing As New TaskCompletionSource(Of Exception)(TaskCreationOptions.RunContinuationsAsynchronously)
 
@@ -122,7 +121,6 @@ Namespace ZenroRo.Reactive.Communication
                 failure = ex
             End Try
             SyncLock _gate
-                _closed = failure
                 _closing.TrySetResult(failure)
                 For Each p In _pending
                     p.Reply.TrySetException(failure)
@@ -163,7 +161,7 @@ Namespace ZenroRo.Reactive.Communication
             For attempt As Integer = 1 To Math.Max(1, operation.MaxTries)
                 Dim p As New PendingCommand With {.Command = command, .Operation = operation}
                 SyncLock _gate
-                    If _closed IsNot Nothing Then Throw New IOException("The connection is closed.", _closed)
+                    If _closing.Task.IsCompleted Then Throw New IOException("The connection is closed.", _closing.Task.Result)
                     _pending.Add(p)
                 End SyncLock
                 Try
