@@ -62,7 +62,7 @@ Public MustInherit Class AqOperation(Of T)
             Return _maxTries
         End Get
         Set(value As Integer)
-            If Me._maxTries <= 0 Then
+            If value <= 0 Then
                 Throw New ArgumentException("Max tries must be positive.", "value")
             Else
                 Me._maxTries = value

@@ -127,6 +127,24 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub ResultCsvRowKeepsItsColumnsAndRundownAnglesInACommaCulture()
+        Dim record As New QualifierStandIn.TighteningRecord With {.ControllerName = "CELL", .ParameterName = "TASK", .Torque = 12.5D, .Timestamp = Date.Now, .LastParameterWrite = Date.Now}
+        ' Fields 29 to 31 of MID 61 revision 3 are the minimum, maximum and actual rundown angle.
+        Dim data = record.Rev3Data().Replace("290000030000003100000", "290001030000903100045")
+        Dim result = TighteningResult.ParseFensavanRev3(New FensavanCommandOverlay(QualifierStandIn.Controller.FensavanFrame(61, 3, data)))
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Try
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Dim row = result.ToString().Split(","c)
+            Assert.Equal(TighteningResult.CsvHeader.Split(","c).Length, row.Length)
+            Assert.Equal("12.50", row(16))
+            Assert.Equal({"00010", "00090", "00045"}, row.Skip(21).Take(3))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ResultSubscriptionEndsWithAnErrorWhenTheControllerClosesTheConnection()
         Using standIn As New StandIn(), session = standIn.Connect()
             Dim ending = session.PerformOperationAsync(New TighteningResultSubscriptionOperation()).LastOrDefaultAsync().ToTask()
@@ -148,6 +166,15 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub WriteWithoutAParameterSendsTheRequestThenTheValue()
+        Dim mapper As New JobMapper()
+        Dim job As New JobInfo With {.TFirst = 300}
+        Dim recorder As New Recorder()
+        mapper.CreateWriteOperation(job).Execute(recorder).Wait()
+        Assert.Equal(AqCommand.FromData(New Byte() {mapper.WriteRequest}.Concat(mapper.Write(job)).ToArray()), recorder.Sent.Single())
+    End Sub
+
+    <Fact>
     Public Sub ReplyForAnotherCommandIsNotTakenAsTheAnswer()
         Dim operation = New JobMapper().CreateReadOperation(1)
         Dim command = AqCommand.FromCommandAndParameter(&H5C, 1)
@@ -158,6 +185,31 @@ Public Class LibraryTests
         Dim frame = QualifierStandIn.Controller.FensavanFrame(61, 3, "020001")
         Assert.Throws(Of FormatException)(Function() New FensavanCommandOverlay(frame).Parse(Of TighteningResult)({New FensavanField.Int32(4)}))
     End Sub
+
+    ''' <summary>Takes the commands an operation sends and answers each with itself.</summary>
+    Private NotInheritable Class Recorder
+        Implements IProtocolOperationMethods
+
+        Public ReadOnly Sent As New List(Of Byte())
+
+        Public Function SendCommand(command() As Byte, cancellationToken As Threading.CancellationToken) As Task(Of Byte()) Implements IProtocolOperationMethods.SendCommand
+            Sent.Add(command)
+            Return Task.FromResult(command)
+        End Function
+
+        Public Sub WriteData(data() As Byte) Implements IProtocolOperationMethods.WriteData
+        End Sub
+
+        Public ReadOnly Property UnsolicitedPackets As IObservable(Of Byte()) Implements IProtocolOperationMethods.UnsolicitedPackets
+            Get
+                Return Observable.Never(Of Byte())()
+            End Get
+        End Property
+
+        Public Function ExecuteNestedOperation(Of T)(operation As IProtocolOperation(Of T)) As IObservable(Of T) Implements IProtocolOperationMethods.ExecuteNestedOperation
+            Return operation.Execute(Me)
+        End Function
+    End Class
 
     Friend Shared Sub WaitUntil(condition As Func(Of Boolean))
         Dim limit = DateTime.UtcNow.AddSeconds(10)

@@ -49,10 +49,10 @@ Public Class AqWriteOperation(Of T, TMapper As {AqCommandMapper(Of T, TMapper), 
     Private ReadOnly _data As Byte()
 
     ''' <summary>
-    ''' This form still sends a parameter byte, set to 0, because CByte(0) picks the Byte overload.
+    ''' This form sends no parameter byte, the same layout as the parameterless read.
     ''' </summary>
     Public Sub New(ByVal value As T)
-        Me.New(value, CByte(0))
+        Me.New(value, New Byte?())
     End Sub
 
     Public Sub New(ByVal value As T, ByVal parameter As Byte)
