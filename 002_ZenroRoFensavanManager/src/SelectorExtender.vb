@@ -22,19 +22,17 @@ Public NotInheritable Class SelectorExtender
     ''' <summary>
     ''' One scroller per control, reused on every change. The RemoveHandler below can only
     ''' detach the handler added earlier because the delegate targets the same scroller
-    ''' instance.
+    ''' instance. The table holds its controls weakly, so a closed window's list is not kept alive.
     ''' </summary>
-    Private Shared scrollers As New Dictionary(Of Controls.ItemsControl, AutoScroller)
+    Private Shared scrollers As New Runtime.CompilerServices.ConditionalWeakTable(Of Controls.ItemsControl, AutoScroller)
 
     Private Shared Sub OnIsAutoScrollChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim autoScroll = CBool(e.NewValue)
 
         Dim items = TryCast(d, Controls.ItemsControl)
         If items IsNot Nothing Then
-            Dim scroller As AutoScroller
-            If scrollers.ContainsKey(items) Then
-                scroller = scrollers.Item(items)
-            Else
+            Dim scroller As AutoScroller = Nothing
+            If Not scrollers.TryGetValue(items, scroller) Then
                 scroller = New AutoScroller(items)
                 scrollers.Add(items, scroller)
             End If

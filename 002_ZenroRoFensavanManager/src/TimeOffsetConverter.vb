@@ -11,7 +11,7 @@ Public NotInheritable Class TimeOffsetConverter
 
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object _
         Implements IMultiValueConverter.Convert
-        If values Is Nothing OrElse values.Length <> 2 Then
+        If values Is Nothing OrElse values.Length <> 2 OrElse values(0) Is Nothing Then
             Return DependencyProperty.UnsetValue
         End If
 

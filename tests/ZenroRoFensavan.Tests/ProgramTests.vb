@@ -58,6 +58,8 @@ Public Class ProgramTests
         Assert.Same(opened.Parameters(2), jobStep.Parameter.Value)
         Assert.Equal({3, 2}, {jobStep.Batch, jobStep.Socket})
         Assert.True(jobStep.AutoSequence)
+        ' A step's batch is one byte of the job frame.
+        Assert.Throws(Of ArgumentException)(Sub() jobStep.Batch = 256)
         Assert.Equal(17, opened.Status.CellId)
         Assert.Equal(BeepSetting.BatchAndReject, opened.Status.Beep)
         Assert.Equal("CELL", opened.Status.ControllerName)

@@ -74,6 +74,9 @@ Namespace Communication
       Me._maxAngle = maxAngle
       Me._targetAngle = targetAngle
       Me._angle = angle
+      Me._minRundownAngle = minRundownAngle
+      Me._maxRundownAngle = maxRundownAngle
+      Me._rundownAngle = rundownAngle
       Me._tighteningId = tighteningId
       Me._jobSequenceNumber = jobSequenceNumber
       Me._toolSerialNumber = toolSerialNumber
@@ -424,15 +427,14 @@ Namespace Communication
     End Property
 
     ''' <summary>
-    ''' Builds one CSV row in CsvHeader order. CurrentCulture decides the decimal separator in the
-    ''' torque columns. It also decides the time separator that each ":" in the date pattern stands
-    ''' for, so output differs between locales. Ok is written as 1 or 0, and statuses as their
-    ''' integer values.
+    ''' Builds one CSV row in CsvHeader order. The invariant culture gives the torque columns a
+    ''' period as decimal separator and each ":" in the date pattern, so the row has the same
+    ''' columns in every locale. Ok is written as 1 or 0, and statuses as their integer values.
     ''' </summary>
     Public Overrides Function ToString() As String
       ' Batch status is written as 1 for True, 0 for False and 2 for Nothing, the same numbers
       ' given to Boolean3State(1, 0, 2).
-      Return String.Format(System.Globalization.CultureInfo.CurrentCulture, _format, Me._cellId, Me._channelId, Me._controllerName, Me._vin, Me._jobId, Me._parameterId, If(Me._batchCompleted.HasValue, If(Me._batchCompleted.Value, 1, 0), 2), Me._batchSize, Me._batchCount, If(Me._ok, 1, 0), CInt(Me._torqueStatus), CInt(Me._angleStatus), CInt(Me._rundownAngleStatus), Me._minTorque, Me._maxToruqe, Me._targetToruqe, Me._torque, Me._minAngle, Me._maxAngle, Me._targetAngle, Me._angle, Me._minRundownAngle, Me._maxRundownAngle, Me._rundownAngle, Me._tighteningId, Me._jobSequenceNumber, Me._timestamp, Me._lastParameterWrite, Me._paramName, Me._torqueUnit)
+      Return String.Format(System.Globalization.CultureInfo.InvariantCulture, _format, Me._cellId, Me._channelId, Me._controllerName, Me._vin, Me._jobId, Me._parameterId, If(Me._batchCompleted.HasValue, If(Me._batchCompleted.Value, 1, 0), 2), Me._batchSize, Me._batchCount, If(Me._ok, 1, 0), CInt(Me._torqueStatus), CInt(Me._angleStatus), CInt(Me._rundownAngleStatus), Me._minTorque, Me._maxToruqe, Me._targetToruqe, Me._torque, Me._minAngle, Me._maxAngle, Me._targetAngle, Me._angle, Me._minRundownAngle, Me._maxRundownAngle, Me._rundownAngle, Me._tighteningId, Me._jobSequenceNumber, Me._timestamp, Me._lastParameterWrite, Me._paramName, Me._torqueUnit)
     End Function
 
     ''' <summary>
@@ -470,9 +472,9 @@ Namespace Communication
     End Function
 
     ''' <summary>
-    ''' Examples: cell ID 7 becomes "0007", torque 12.5 becomes "12.50" where the culture uses a
-    ''' period, and tightening ID 42 becomes "0000000042". {2,-25} pads on the right to 25
-    ''' characters but never cuts longer text, so such rows are wider.
+    ''' Examples: cell ID 7 becomes "0007", torque 12.5 becomes "12.50", and tightening ID 42
+    ''' becomes "0000000042". {2,-25} pads on the right to 25 characters but never cuts longer
+    ''' text, so such rows are wider.
     ''' </summary>
     Private Const _format As String = "{0:0000},{1:00},{2,-25},{3,-25},{4:0000},{5:000},{6},{7:0000},{8:0000},{9},{10},{11},{12},{13:0.00},{14:0.00},{15:0.00},{16:0.00},{17:00000},{18:00000},{19:00000},{20:00000},{21:00000},{22:00000},{23:00000},{24:0000000000},{25:00000},{26:yyyy-MM-dd:HH:mm:ss},{27:yyyy-MM-dd:HH:mm:ss},{28,-25},{29}"
 

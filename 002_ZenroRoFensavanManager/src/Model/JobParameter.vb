@@ -37,9 +37,9 @@ Namespace Model
             Set(value As Integer)
                 If value <> _batch Then
                     ' Checked only when the value changes, so a value already stored is kept even
-                    ' if it is not positive.
-                    If value <= 0 Then
-                        Throw New ArgumentException("Batch must be positive.", "value")
+                    ' if it is out of range. The range is 1 to 255, one byte in the job frame.
+                    If value <= 0 OrElse value > 255 Then
+                        Throw New ArgumentException("Batch must be 1 to 255.", "value")
                     End If
                     _batch = value
                     OnPropertyChanged("Batch")
@@ -83,7 +83,7 @@ Namespace Model
 
         Public Function ToJobParameterInfo() As JobParameterInfo
             ' Index, batch and socket are narrowed to Byte, so each must be 0 to 255. Socket is
-            ' already capped at 99, but batch is bounded only from below. ChannelId is always 0.
+            ' already capped at 99 and batch at 255. ChannelId is always 0.
             Return New JobParameterInfo With {
                 .Parameter = CType(Parameter.Index, Byte),
                 .ChannelId = 0,

@@ -112,10 +112,10 @@ Namespace View
             Else
                 Try
                     ' Each entry must parse as an integer in the current culture. Any failure
-                    ' aborts with a message and keeps the dialog open. Numbers outside 1 to 31 are
+                    ' aborts with a message and keeps the dialog open. Numbers outside 1 to 63 are
                     ' dropped without notice.
                     parameters = Enumerable.ToList(Enumerable.Where(Enumerable.Select(FloorRangeParser.Parse(Me.txtParamList.Text, FloorRangeOptions.None), Function(s As String) Integer.Parse(s, Globalization.CultureInfo.CurrentCulture)),
-                                                              Function(i As Integer) i >= 1 AndAlso i < 32))
+                                                              Function(i As Integer) i >= 1 AndAlso i < 64))
                 Catch ex As Exception
                     MessageBox.Show("Could not determine which tasks to sync.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     Return False

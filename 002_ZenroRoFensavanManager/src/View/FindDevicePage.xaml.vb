@@ -168,7 +168,12 @@ Partial Friend Class FindDevicePage
 					End Sub,
 					Sub(ex) PromptRunOffline())
 		Catch
-			' A synchronous failure while starting the operation also offers offline mode.
+			' A synchronous failure while starting the operation releases the transceiver, lets
+			' the next click connect again and also offers offline mode.
+			If trans IsNot Nothing Then
+				trans.Dispose()
+			End If
+			Connecting = False
 			PromptRunOffline()
 		End Try
 	End Sub

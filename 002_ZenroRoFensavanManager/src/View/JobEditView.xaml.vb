@@ -35,7 +35,10 @@ Namespace View
             Handles MyClass.DataContextChanged
             ' Detach from the previous job's collection before switching view models, so edits to
             ' the old job no longer scroll this view.
-            If _vm IsNot Nothing Then RemoveOldHandlers()
+            If _vm IsNot Nothing Then
+                RemoveOldHandlers()
+                RemoveHandler _vm.PropertyChanged, AddressOf ViewModelPropertyChanged
+            End If
             _vm = TryCast(DataContext, JobEditViewModel)
             If _vm IsNot Nothing Then
                 AddHandler _vm.PropertyChanged, AddressOf ViewModelPropertyChanged

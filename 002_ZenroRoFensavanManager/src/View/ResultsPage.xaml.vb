@@ -34,13 +34,18 @@ Namespace View
             DataContext = viewModel
         End Sub
 
+        Private Sub ResultsPage_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+            ' Attached while the page is shown; Unloaded detaches it.
+            AddHandler _app.PropertyChanged, AddressOf AppPropertyChanged
+        End Sub
+
         Private Sub ResultsPage_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
             _vm.Dispose()
             ' When the user leaves this screen, the OperationInProgress property may change.
             ' It is not data bound so we explicitly enable or disable Load Results as is appropriate.
             btnLoadResults.IsEnabled = Not _app.OperationInProgress
             btnSaveResults.IsEnabled = Not _app.OperationInProgress
-            AddHandler _app.PropertyChanged, AddressOf AppPropertyChanged
+            RemoveHandler _app.PropertyChanged, AddressOf AppPropertyChanged
         End Sub
 
         Private Sub btnSaveResults_Click(sender As Object, e As RoutedEventArgs) Handles btnSaveResults.Click
@@ -70,6 +75,7 @@ Namespace View
             If (_savedResultSubscrip Is Nothing) Then
                 ' if we are not currently canceling
                 Dim count = 0
+                Dim failure As Exception = Nothing
                 _vm.Suspend()
                 ' Suspend logging of incoming results for the duration of the operation
                 _vm.ClearError()
@@ -79,7 +85,8 @@ Namespace View
                         New OldResultsOperation()) _
                     .Finally(Sub()
                                  ' Finally runs on completion, on error and on disposal.
-                                 tbStatus.Text = String.Format(CultureInfo.CurrentCulture, "Load completed: {0} results retrieved.", count)
+                                 tbStatus.Text = If(failure Is Nothing, String.Format(CultureInfo.CurrentCulture, "Load completed: {0} results retrieved.", count),
+                                                    String.Format(CultureInfo.CurrentCulture, "Load failed after {0} results: {1}", count, failure.Message))
                                  ClearSubscription()
                              End Sub) _
                     .Subscribe( _
@@ -96,7 +103,8 @@ Namespace View
                                 End Sub)
                         End Sub, _
                         Sub(ex)
-                            ' ignore
+                            ' Kept for the status line that Finally writes next.
+                            failure = ex
                         End Sub)
                 btnLoadResults.Content = "Cancel Load Results"
             Else
