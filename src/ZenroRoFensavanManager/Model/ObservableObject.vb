@@ -1,7 +1,7 @@
 Namespace Model
 ''' <summary>
 ''' Base of the model classes that report their changes. Each derived class implements
-''' INotifyPropertyChanged itself (see Job.2.vb), so the base adds no members.
+''' INotifyPropertyChanged itself (see Job.Settings.vb), so the base adds no members.
 ''' </summary>
 Public MustInherit Class ObservableObject
 End Class
