@@ -16,12 +16,12 @@ Public NotInheritable Class QualifierStatusReadOperation
         Dim status As New QualifierStatus
         ' Progress runs 0, 20, 40, 60, 80 over the five reads. The index is captured by the
         ' closure and advanced after each report.
-        Dim _newAction As Action(Of String) = Sub(msg)
+        Dim reportProgress As Action(Of String) = Sub(msg)
                                                   progress(Either(Of FensavanOperationStatus, QualifierStatus).Left(New FensavanOperationStatus(100 * index \ 5, msg)))
                                                   index = index + 1
                                               End Sub
 
-        _newAction("Reading firmware version")
+        reportProgress("Reading firmware version")
         ' Read the FensaVan and T2 version
         Return methods.SendCommand(AqCommand.FromCommand(&H8E), cancellationToken).Then(Function(response)
                                                                                              status.FensavanVersion = New Version(response(5), response(6))
@@ -32,23 +32,23 @@ Public NotInheritable Class QualifierStatusReadOperation
                                                                                              If response.Length >= 10 Then
                                                                                                  status.T2Version = New Version(response(7), response(8))
                                                                                              End If
-                                                                                             _newAction("Reading Cell ID")
+                                                                                             reportProgress("Reading Cell ID")
                                                                                              Return methods.SendCommand(AqCommand.FromData(&H58, &H2, &H0), cancellationToken)
                                                                                          End Function).Then(Function(response)
                                                                                                                 ' The cell ID is four characters from offset 7.
                                                                                                                 ' Integer.Parse throws when they are not a number.
                                                                                                                 status.CellId = Integer.Parse(response.GetString(7, 4), CultureInfo.InvariantCulture)
-                                                                                                                _newAction("Reading Channel ID")
+                                                                                                                reportProgress("Reading Channel ID")
                                                                                                                 Return methods.SendCommand(AqCommand.FromData(&H58, &H3, 0), cancellationToken)
                                                                                                             End Function).Then(Function(response)
                                                                                                                                    status.ChannelId = Byte.Parse(response.GetString(7, 2), CultureInfo.InvariantCulture)
-                                                                                                                                   _newAction("Reading controller name")
+                                                                                                                                   reportProgress("Reading controller name")
                                                                                                                                    Return methods.SendCommand(AqCommand.FromData(&H58, &H4, 0), cancellationToken)
                                                                                                                                End Function).Then(Function(response)
                                                                                                                                                       ' The text runs from offset 7 up to, but not
                                                                                                                                                       ' including, the last byte, with padding trimmed.
                                                                                                                                                       status.ControllerName = response.GetString(7, response.Length - 8).Trim
-                                                                                                                                                      _newAction("Reading controller serial number")
+                                                                                                                                                      reportProgress("Reading controller serial number")
                                                                                                                                                       Return methods.SendCommand(AqCommand.FromData(&H58, &H5, 0), cancellationToken)
                                                                                                                                                   End Function).Do(
             Sub(response)

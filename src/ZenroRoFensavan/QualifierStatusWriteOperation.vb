@@ -23,7 +23,7 @@ Public NotInheritable Class QualifierStatusWriteOperation
     Protected Overrides Function Execute(methods As Reactive.Communication.IProtocolOperationMethods, cancellationToken As Threading.CancellationToken, progress As Action(Of FensavanOperationStatus)) As Task
         Dim index As Integer = 0
         ' Create action for consecutive setting of the controller status
-        Dim _newAction As Func(Of String, Byte(), Func(Of Task)) = Function(msg, data)
+        Dim createStep As Func(Of String, Byte(), Func(Of Task)) = Function(msg, data)
                                                                        Return Function()
                                                                                   progress(New FensavanOperationStatus(100 * index \ 5, msg))
                                                                                   index = index + 1
@@ -33,10 +33,10 @@ Public NotInheritable Class QualifierStatusWriteOperation
 
         ' Only the first step is invoked immediately. The rest run when the preceding task
         ' completes, with progress 0, 20, 40, 60.
-        Return _newAction("Writing Cell ID", GetNameData(&H2, Me._status.CellId.ToString("0000", CultureInfo.InvariantCulture))).Invoke().
-        Then(_newAction("Writing Channel ID", GetNameData(&H3, Me._status.ChannelId.ToString("00", CultureInfo.InvariantCulture)))).
-        Then(_newAction("Writing controller name", GetNameData(&H4, Me._status.ControllerName))).
-        Then(_newAction("Writing controller serial number", GetNameData(&H5, Me._status.ControllerSerialNumber)))
+        Return createStep("Writing Cell ID", GetNameData(&H2, Me._status.CellId.ToString("0000", CultureInfo.InvariantCulture))).Invoke().
+        Then(createStep("Writing Channel ID", GetNameData(&H3, Me._status.ChannelId.ToString("00", CultureInfo.InvariantCulture)))).
+        Then(createStep("Writing controller name", GetNameData(&H4, Me._status.ControllerName))).
+        Then(createStep("Writing controller serial number", GetNameData(&H5, Me._status.ControllerSerialNumber)))
     End Function
 
     ''' <summary>

@@ -85,10 +85,10 @@ Public MustInherit Class AqCommandMapper(Of T, TMapper As {AqCommandMapper(Of T,
     ''' trimmed. A range past the end of the buffer throws IndexOutOfRangeException.
     ''' </summary>
     Protected Shared Function ReadString(ByVal buffer As Byte(), ByVal index As Int32, ByVal count As Int32) As String
-        For ItA As Integer = 0 To count - 1
-            Dim value As Byte = buffer(index + ItA)
+        For i As Integer = 0 To count - 1
+            Dim value As Byte = buffer(index + i)
             If value < 32 OrElse value > 126 Then
-                count = ItA
+                count = i
                 Exit For
             End If
         Next

@@ -2,7 +2,6 @@ Imports System.Reactive.Disposables
 Imports System.Reactive.Linq
 Imports System.Reactive
 Imports ZenroRo.Reactive.Communication
-Imports ZenroRo.Fensavan.Extensions
 
 Namespace Communication
 ''' <summary>

@@ -27,10 +27,10 @@ Public MustInherit Class AqTaskOperation(Of T)
 End Class
 
 
-'/// <summary>
-'/// Provides a base class for an Fensavan operation that will trigger a subscription or unsubscribe to a value.
-'/// </summary>
-'/// <typeparam name="T">The type of data returned by the subscription.</typeparam>
+''' <summary>
+''' Provides a base class for a Fensavan operation that will trigger a subscription or unsubscribe to a value.
+''' </summary>
+''' <typeparam name="T">The type of data returned by the subscription.</typeparam>
 Public MustInherit Class FensavanSubscriptionOperation(Of T)
     Inherits FensavanOperation(Of T)
 
@@ -44,30 +44,30 @@ Public MustInherit Class FensavanSubscriptionOperation(Of T)
     Protected MustOverride Function ParseCommand(ByVal command As FensavanCommandOverlay) As T
 
 
-    '    /// <summary>
-    '    /// The Message Id of the command to send to the tool to subscribe to a value.
-    '    /// </summary>
-    '    /// <remarks>The unsubscribe command will have the MessageId + 3, and the value will have a MessageId + 1.</remarks>
+    ''' <summary>
+    ''' The Message Id of the command to send to the tool to subscribe to a value.
+    ''' </summary>
+    ''' <remarks>The unsubscribe command will have the MessageId + 3, and the value will have a MessageId + 1.</remarks>
     Protected MustOverride ReadOnly Property SubscribeMid() As Integer
-    '    /// <summary>
-    '    /// The Message Id of the command to receive from the tool when a value is sent.
-    '    /// </summary>
+    ''' <summary>
+    ''' The Message Id of the command to receive from the tool when a value is sent.
+    ''' </summary>
     Protected Overridable ReadOnly Property ValueMid() As Integer
         Get
             Return SubscribeMid + 1
         End Get
     End Property
-    '    /// <summary>
-    '    /// The Message Id of the command to send to the tool to acknowledge receipt of a value.
-    '    /// </summary>
+    ''' <summary>
+    ''' The Message Id of the command to send to the tool to acknowledge receipt of a value.
+    ''' </summary>
     Protected Overridable ReadOnly Property AcknowledgeMid() As Integer
         Get
             Return ValueMid + 1
         End Get
     End Property
-    '    /// <summary>
-    '    /// The Message Id of the command used to unsubscribe from a value.
-    '    /// </summary>
+    ''' <summary>
+    ''' The Message Id of the command used to unsubscribe from a value.
+    ''' </summary>
     Protected Overridable ReadOnly Property UnsubscribeMid() As Integer
         Get
             ' This MID is derived from SubscribeMid, not from AcknowledgeMid, so overriding
@@ -76,17 +76,17 @@ Public MustInherit Class FensavanSubscriptionOperation(Of T)
             Return SubscribeMid + 3
         End Get
     End Property
-    '    /// <summary>
-    '    /// The revision of the subscription command to send to the tool.
-    '    /// </summary>
+    ''' <summary>
+    ''' The revision of the subscription command to send to the tool.
+    ''' </summary>
     Protected Overridable ReadOnly Property Revision() As Integer
         Get
             Return 1
         End Get
     End Property
-    '    /// <summary>
-    '    /// Set this to true if each new value sent by the instrument must be acknowledged, or false if the acknowledge is not needed.
-    '    /// </summary>
+    ''' <summary>
+    ''' Set this to true if each new value sent by the instrument must be acknowledged, or false if the acknowledge is not needed.
+    ''' </summary>
     Protected Overridable ReadOnly Property AcknowledgeValues() As Boolean
         Get
             Return True
@@ -98,7 +98,7 @@ Public MustInherit Class FensavanSubscriptionOperation(Of T)
                                       ' This token is passed to both handshake sends; disposing
                                       ' the subscription cancels them.
                                       Dim disposable As New CancellationDisposable
-                                      '// First subscribe.
+                                      ' First subscribe.
                                       methods.SendCommand(FensavanCommand.FromCommand(1, 1), disposable.Token).
                                           Then(Function(b)
                                                    Dim command As Byte() = FensavanCommand.FromCommand(SubscribeMid, Revision)
@@ -149,12 +149,12 @@ Public MustInherit Class FensavanSubscriptionOperation(Of T)
     Public Overrides Function Shutdown(ByVal send As Func(Of Byte(), CancellationToken, Task(Of Byte()))) As IObservable(Of T)
         Return Observable.Create(Of T)(Function(obs As IObserver(Of T))
                                      Dim disposable As New CancellationDisposable
-                                     Dim b As Task = Nothing
-                                     ' b stays Nothing when no subscription was established and is
+                                     Dim unsubscribeTask As Task = Nothing
+                                     ' unsubscribeTask stays Nothing when no subscription was established and is
                                      ' passed to NowOrThen as it is.
-                                     If _subscriptionEstablished Then b = send.Invoke(FensavanCommand.FromCommand(UnsubscribeMid, Revision), disposable.Token)
+                                     If _subscriptionEstablished Then unsubscribeTask = send.Invoke(FensavanCommand.FromCommand(UnsubscribeMid, Revision), disposable.Token)
 
-                                     b.NowOrThen(Function() send.Invoke(FensavanCommand.FromCommand(3, 1), disposable.Token)).ContinueWith(Sub(finished As Task)
+                                     unsubscribeTask.NowOrThen(Function() send.Invoke(FensavanCommand.FromCommand(3, 1), disposable.Token)).ContinueWith(Sub(finished As Task)
                                                                                                                                            ' A canceled send is not IsFaulted, so it completes
                                                                                                                                            ' the observable instead of raising an error.
                                                                                                                                            If finished.IsFaulted Then

@@ -72,9 +72,9 @@ Public Class ClickDigitalMapper
                               WriteString(data, &H31, "00000")
                           End Sub,
                           Sub(d As ParameterInfo.Digital)
-                              ' Digital always writes kind 2 and the fixed timers 0 and 255,
+                              ' Digital always writes its own kind and the fixed timers 0 and 255,
                               ' whatever was read.
-                              data(0) = &H2
+                              data(0) = CByte(ToolKind.Digital)
                               data(&H5) = 0
                               data(&H6) = 255
                               FromUInt16BE(data, &H7, d.TBC)
