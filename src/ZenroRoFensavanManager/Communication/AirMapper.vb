@@ -1,5 +1,4 @@
 Imports ZenroRo.Fensavan.Communication
-Imports ZenroRo.Fensavan.Manager.Communication
 
 Namespace Communication
   Public NotInheritable Class AirMapper

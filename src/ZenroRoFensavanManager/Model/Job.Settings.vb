@@ -1,6 +1,5 @@
 Imports System.Collections.ObjectModel
 Imports System.ComponentModel
-Imports ZenroRo.Fensavan.Manager.Model
 
 Namespace Model
 

@@ -1,5 +1,4 @@
 Imports System.ComponentModel
-Imports ZenroRo.Fensavan.Manager.Model
 
 Namespace Model
 

@@ -106,7 +106,7 @@ Namespace View
             Dim parameters As IList(Of Integer)
             ' GetValueOrDefault treats an undetermined IsChecked as unchecked.
             If Me.rdoParamAll.IsChecked.GetValueOrDefault() Then
-                parameters = Enumerable.ToList(Enumerable.Range(1, 63))
+                parameters = Enumerable.ToList(Enumerable.Range(1, Model.Device.NumberOfTasks))
             ElseIf Me.rdoParamNone.IsChecked.GetValueOrDefault() Then
                 parameters = New Integer() {}
             Else
@@ -125,7 +125,7 @@ Namespace View
             Dim jobs As IList(Of Integer)
             If Me.rdoJobAll.IsChecked.GetValueOrDefault() Then
                 ' All jobs are 1 to 99, the same range the Some filter keeps.
-                jobs = Enumerable.ToList(Enumerable.Range(1, 99))
+                jobs = Enumerable.ToList(Enumerable.Range(1, Model.Device.NumberOfJobs))
             ElseIf Me.rdoJobNone.IsChecked.GetValueOrDefault() Then
                 jobs = New Integer() {}
             Else
@@ -156,9 +156,7 @@ Namespace View
                 ' Answering No cancels the whole write. Yes writes every selected task except
                 ' those with validation errors.
                 If Enumerable.Any(parameters, AddressOf ParameterHasErrors) Then
-                    Dim result As MessageBoxResult = MessageBox.Show("One or more parameters have invalid data and will not be written.  Do you want to write the other parameters?", PathHelper.MessageBoxTitle, MessageBoxButton.YesNo, MessageBoxImage.Question)
-
-                    If result = MessageBoxResult.No Then
+                    If MessageBox.Show("One or more parameters have invalid data and will not be written.  Do you want to write the other parameters?", PathHelper.MessageBoxTitle, MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.No Then
                         Return False
                     End If
 
@@ -171,9 +169,9 @@ Namespace View
                     Return False
                 End If
 
-                Dim readOperation As IProtocolOperation(Of Either(Of FensavanOperationStatus, Unit))
+                Dim writeOperation As IProtocolOperation(Of Either(Of FensavanOperationStatus, Unit))
                 Dim parameterOp As IProtocolOperation(Of Either(Of FensavanOperationStatus, Unit)) = ProtocolOperation.Concat(Enumerable.Select(Of Integer, Tuple(Of FensavanOperationStatus, IProtocolOperation(Of Unit)))(parameters,
-                    Function(param As Integer, i1 As Integer)
+                    Function(param As Integer, i As Integer)
                         ' Task numbers are 1-based and the device collection is 0-based.
                         Dim parameter As Model.Parameter = _vm.Device.Parameters(param - 1)
                         ' As with the jobs, the tool and data are written first and then the name.
@@ -182,20 +180,20 @@ Namespace View
                         Dim dataOp As IProtocolOperation(Of Unit) = If(parameter.Tool.XbeeAddress = "0000", Nothing, parameter.Data.Match(Of IProtocolOperation(Of Unit))(Function(a) airMapper.CreateWriteOperation(a, CByte(param)),
                             Function(c) clickDigitalMapper.CreateWriteOperation(Tuple.Create(Of ToolInfo, ParameterInfo)(parameter.Tool, c), CByte(param)),
                             Function(d) clickDigitalMapper.CreateWriteOperation(Tuple.Create(Of ToolInfo, ParameterInfo)(parameter.Tool, d), CByte(param))))
-                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of Unit))(New FensavanOperationStatus(100 * i1 \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Writing task {0}.", param)), If(dataOp Is Nothing, nameOp, ProtocolOperation.Concat(Of Unit)(dataOp, nameOp)))
+                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of Unit))(New FensavanOperationStatus(100 * i \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Writing task {0}.", param)), If(dataOp Is Nothing, nameOp, ProtocolOperation.Concat(Of Unit)(dataOp, nameOp)))
                     End Function))
                 ' Job steps are numbered after the tasks, which keeps progress rising across both
                 ' groups. Each job writes its settings first and then its name.
                 Dim jobOp As IProtocolOperation(Of Either(Of FensavanOperationStatus, Unit)) = ProtocolOperation.Concat(parameterOp, ProtocolOperation.Concat(Enumerable.Select(jobs,
                     Function(job As Integer, i As Integer) Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of Unit))(New FensavanOperationStatus(100 * (i + parameters.Count) \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Writing job {0}.", job)), ProtocolOperation.Concat(Of Unit)(jobMapper.CreateWriteOperation(_vm.Device.Jobs(job - 1).ToJobInfo(), CByte(job)), New NameWriteOperation(NameField.Job, CByte(job), _vm.Device.Jobs(job - 1).Name))))))
                 If Not qualifierStatus Then
-                    readOperation = jobOp
+                    writeOperation = jobOp
                 Else
                     ' The status write yields only status values, so each is wrapped as Left to
                     ' fit the combined progress stream.
-                    readOperation = ProtocolOperation.Concat(jobOp, ProtocolOperation.Select(Of FensavanOperationStatus, Either(Of FensavanOperationStatus, Unit))(New QualifierStatusWriteOperation(_vm.Device.Status), Function(s As FensavanOperationStatus) Either(Of FensavanOperationStatus, Unit).Left(s)))
+                    writeOperation = ProtocolOperation.Concat(jobOp, ProtocolOperation.Select(Of FensavanOperationStatus, Either(Of FensavanOperationStatus, Unit))(New QualifierStatusWriteOperation(_vm.Device.Status), Function(s As FensavanOperationStatus) Either(Of FensavanOperationStatus, Unit).Left(s)))
                 End If
-                _app.RunOperationWithStatus(readOperation, False)
+                _app.RunOperationWithStatus(writeOperation, False)
             Else
                 If parameters.Count = 0 AndAlso jobs.Count = 0 AndAlso Not qualifierStatus Then
                     Return False
@@ -205,7 +203,7 @@ Namespace View
                 ' branch.
                 Dim readOperation As IProtocolOperation(Of Either(Of FensavanOperationStatus, ReadData))
                 Dim parameterOp As IProtocolOperation(Of Either(Of FensavanOperationStatus, ReadData)) = ProtocolOperation.Concat(Enumerable.Select(Of Integer, Tuple(Of FensavanOperationStatus, IProtocolOperation(Of ReadData)))(parameters,
-                    Function(param As Integer, i1 As Integer)
+                    Function(param As Integer, i As Integer)
                         Dim parameter As Model.Parameter = _vm.Device.Parameters(param - 1)
                         ' The task's current data picks the mapper: air data comes from AirMapper
                         ' and keeps the task's tool, the other kinds come with their tool.
@@ -214,14 +212,14 @@ Namespace View
                             ProtocolOperation.Select(Of Tuple(Of ToolInfo, ParameterInfo), ReadData)(clickDigitalMapper.CreateReadOperation(CByte(param)), Function(t As Tuple(Of ToolInfo, ParameterInfo)) ReadData.Make(parameter, t)))
                         ' Each name result is wrapped with its task model, so the handler knows
                         ' which task to rename.
-                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of ReadData))(New FensavanOperationStatus(100 * i1 \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Reading task {0}.", CObj(param))), ProtocolOperation.Concat(Of ReadData)(dataOp, ProtocolOperation.Select(Of String, ReadData)(New NameReadOperation(NameField.Parameter, CByte(param)), Function(n As String) ReadData.Make(parameter, n))))
+                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of ReadData))(New FensavanOperationStatus(100 * i \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Reading task {0}.", param)), ProtocolOperation.Concat(Of ReadData)(dataOp, ProtocolOperation.Select(Of String, ReadData)(New NameReadOperation(NameField.Parameter, CByte(param)), Function(n As String) ReadData.Make(parameter, n))))
                     End Function))
                 Dim jobOp As IProtocolOperation(Of Either(Of FensavanOperationStatus, ReadData)) = ProtocolOperation.Concat(parameterOp, ProtocolOperation.Concat(Enumerable.Select(jobs,
                     Function(job As Integer, i As Integer)
                         ' The job model is fetched once here, so both the settings result and the
                         ' name result update the same object.
                         Dim jobItem As Model.Job = _vm.Device.Jobs(job - 1)
-                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of ReadData))(New FensavanOperationStatus(100 * (i + parameters.Count) \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Reading job {0}.", CObj(job))), ProtocolOperation.Concat(Of ReadData)(ProtocolOperation.Select(Of JobInfo, ReadData)(jobMapper.CreateReadOperation(CByte(job)), Function(t As JobInfo) ReadData.Make(jobItem, t)), ProtocolOperation.Select(Of String, ReadData)(New NameReadOperation(NameField.Job, CByte(job)), Function(n As String) ReadData.Make(jobItem, n))))
+                        Return Tuple.Create(Of FensavanOperationStatus, IProtocolOperation(Of ReadData))(New FensavanOperationStatus(100 * (i + parameters.Count) \ total, String.Format(Globalization.CultureInfo.CurrentCulture, "Reading job {0}.", job)), ProtocolOperation.Concat(Of ReadData)(ProtocolOperation.Select(Of JobInfo, ReadData)(jobMapper.CreateReadOperation(CByte(job)), Function(t As JobInfo) ReadData.Make(jobItem, t)), ProtocolOperation.Select(Of String, ReadData)(New NameReadOperation(NameField.Job, CByte(job)), Function(n As String) ReadData.Make(jobItem, n))))
                     End Function)))
                 If Not qualifierStatus Then
                     readOperation = jobOp

@@ -60,8 +60,7 @@ Partial Friend Class EditPage
 
 		If Not String.IsNullOrWhiteSpace(_app.DeviceFileName) Then
 			Try
-				Dim devElm = DeviceSerializer.Serialize(_app.Device)
-				devElm.Save(_app.DeviceFileName)
+				DeviceSerializer.Serialize(_app.Device).Save(_app.DeviceFileName)
 				' The file goes into the recent list only after it was written without error.
 				_app.Settings.AddRecentDevice(_app.DeviceFileName, _app.Device.Address)
 			Catch ex as Exception

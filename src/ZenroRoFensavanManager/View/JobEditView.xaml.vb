@@ -25,7 +25,7 @@ Namespace View
             InitializeComponent()
         End Sub
 
-        Private Sub JobEditPage_Unloaded(sender As Object, e As RoutedEventArgs) _
+        Private Sub JobEditView_Unloaded(sender As Object, e As RoutedEventArgs) _
             Handles MyClass.Unloaded
             RemoveOldHandlers()
         End Sub

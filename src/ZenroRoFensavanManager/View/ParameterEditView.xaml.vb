@@ -1,8 +1,6 @@
 Imports System.Reactive.Linq
-Imports ZenroRo.Reactive.Linq
 Imports ZenroRo.Fensavan.Manager.Communication
 Imports ZenroRo.Fensavan.Manager.Model
-Imports ZenroRo.Fensavan.Manager.View
 
 
 Namespace View
@@ -15,7 +13,7 @@ Partial Friend Class ParameterEditView
       DirectCast(lvwTaskNames.View, UI.LabeledGridView).LabelGenerator = Function(item, index) (index + 1).ToString()
   End Sub
 
-  Private Sub ParameterEditPage_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+  Private Sub ParameterEditView_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
     ' The view model is disposed when the view unloads.
     If _vm IsNot Nothing Then _vm.Dispose()
   End Sub
@@ -33,7 +31,7 @@ Partial Friend Class ParameterEditView
       ' gives 100.
       Dim operations = _
         From param In _vm.Parameters _
-        Select Tuple.Create(New Fensavan.Communication.FensavanOperationStatus(param.Index * 100 \ 63, String.Format(Globalization.CultureInfo.CurrentCulture, "Reading task {0} name.", param.Index)), _
+        Select Tuple.Create(New Fensavan.Communication.FensavanOperationStatus(param.Index * 100 \ Model.Device.NumberOfTasks, String.Format(Globalization.CultureInfo.CurrentCulture, "Reading task {0} name.", param.Index)), _
                             New NameReadOperation(NameField.Parameter, param.Index).Select(Function(n) Tuple.Create(param, n)))
 
       _app.RunOperationWithStatus(operations.Concat(),
@@ -53,7 +51,7 @@ Partial Friend Class ParameterEditView
       ' Progress uses the same Index * 100 \ 63 scale as the read.
       Dim operations =
         From param In _vm.Parameters _
-        Select Tuple.Create(New Fensavan.Communication.FensavanOperationStatus(param.Index * 100 \ 63, String.Format(Globalization.CultureInfo.CurrentCulture, "Writing task {0} name.", param.Index)), _
+        Select Tuple.Create(New Fensavan.Communication.FensavanOperationStatus(param.Index * 100 \ Model.Device.NumberOfTasks, String.Format(Globalization.CultureInfo.CurrentCulture, "Writing task {0} name.", param.Index)), _
                             DirectCast(New NameWriteOperation(NameField.Parameter, param.Index, param.Value.Name), Reactive.Communication.IProtocolOperation(Of System.Reactive.Unit)))
 
       _app.RunOperationWithStatus(operations.Concat, False)

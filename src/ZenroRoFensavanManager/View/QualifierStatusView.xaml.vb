@@ -1,5 +1,4 @@
 Imports System.Reactive.Linq
-Imports ZenroRo.Reactive.Linq
 Imports ZenroRo.Fensavan.Manager.Communication
 Imports ZenroRo.Fensavan.Manager.Model
 

@@ -59,7 +59,7 @@ Namespace View
             Using writer As New StreamWriter(dialog.FileName)
                 ' Each row below comes from ToString, so this header has to stay in step with that
                 ' field order.
-                writer.WriteLine("Cell ID,Channel ID,Controller Name,VIN,Job ID, Parameter ID,Batch Status,Batch,Count,OK,Torque Status,Angle Status,Rundown Angle Status,Min Torque,Max Torque,Target Torque,Torque,Min Angle,Max Angle,Target Angle,Angle,Min Rundown Angle,Max Rundown Angle,Rundown Angle,Tightening ID,Job Sequence Number,Timestamp,Last Parameter Write Time,Tool Name,Torque Unit")
+                writer.WriteLine(TighteningResult.CsvHeader)
                 ' Holding the lock stops loaded results being added while the collection is being
                 ' enumerated.
                 SyncLock _resultLock
@@ -159,8 +159,8 @@ Namespace View
                 Dim converter As IValueConverter = Nothing
 
                 ' A name with no matching property still gets a column, bound without a converter.
-                Dim _prop = GetType(TighteningResult).GetProperty(columnName)
-                Dim attributes = If(_prop IsNot Nothing, _prop.GetCustomAttributes(GetType(ResultViewConverterAttribute), False), Nothing)
+                Dim prop = GetType(TighteningResult).GetProperty(columnName)
+                Dim attributes = If(prop IsNot Nothing, prop.GetCustomAttributes(GetType(ResultViewConverterAttribute), False), Nothing)
                 If attributes IsNot Nothing AndAlso attributes.Length > 0 Then
                     Dim attrib As ResultViewConverterAttribute = TryCast(attributes(0), ResultViewConverterAttribute)
                     If attrib IsNot Nothing Then
