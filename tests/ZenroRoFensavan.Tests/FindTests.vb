@@ -9,10 +9,10 @@ Public Class FindTests
     <Fact>
     Public Sub FindListsTheStandInAndNotAReplyWithAnotherStatus()
         ' build-and-test.sh starts the stand-in in a namespace of its own and names its address.
-        Dim standIn = Environment.GetEnvironmentVariable("FENSAVAN_FIND_ADDRESS")
-        If standIn Is Nothing Then Return
+        Dim standInAddress = Environment.GetEnvironmentVariable("FENSAVAN_FIND_ADDRESS")
+        If standInAddress Is Nothing Then Return
 
-        Dim find = New AqFindOperation(TimeSpan.FromSeconds(2)) With {.Target = IPAddress.Parse(standIn)}
+        Dim find = New AqFindOperation(TimeSpan.FromSeconds(2)) With {.Target = IPAddress.Parse(standInAddress)}
         Dim found = find.Execute().Do(
             Sub(d)
                 ' A reply whose status byte is not &H0B, sent to the find's own port.
@@ -24,6 +24,6 @@ Public Class FindTests
 
         ' The request goes out twice, so the stand-in answers twice; the search page drops repeats.
         Assert.NotEmpty(found)
-        Assert.All(found, Sub(d) Assert.Equal({standIn, "STAND-IN"}, {d.Address.Address.ToString(), d.Name}))
+        Assert.All(found, Sub(d) Assert.Equal({standInAddress, "STAND-IN"}, {d.Address.Address.ToString(), d.Name}))
     End Sub
 End Class
