@@ -9,11 +9,11 @@ Imports System.IO
 Public NotInheritable Class FileNameConverter
   Implements IValueConverter
   Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-    Dim f As String = TryCast(value, String)
+    Dim fileName As String = TryCast(value, String)
     ' Non-strings yield UnsetValue so the binding falls back to its default.
-    If f Is Nothing Then Return DependencyProperty.UnsetValue
+    If fileName Is Nothing Then Return DependencyProperty.UnsetValue
     ' For example, "C:\data\line1.xml" becomes "line1".
-    Return Path.GetFileNameWithoutExtension(f)
+    Return Path.GetFileNameWithoutExtension(fileName)
   End Function
 
   Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack

@@ -17,8 +17,7 @@ Public NotInheritable Class OkNokBooleanConverter
             Return "Unknown"
         End If
         Try
-            Dim v As Boolean = CBool(value)
-            isOk = New Boolean?(v)
+            isOk = CBool(value)
         Catch invalidCast As InvalidCastException
             ' If a value cannot be converted by either cast, the result is UnsetValue, so the
             ' binding falls back to its fallback value.

@@ -22,10 +22,10 @@ Namespace Communication
     Protected Overrides Function Execute(methods As IProtocolOperationMethods, cancellationToken As CancellationToken, progress As Action(Of DeviceAddress)) As Task
       Return methods _
           .SendCommand(AqCommand.FromCommand(&H88), cancellationToken) _
-          .Do(Sub(b As Byte())
+          .Do(Sub(response As Byte())
                 ' A reply is reported only when byte 5 is 11 (&HB), the same value the find filter
                 ' accepts. Any other reply reports no address.
-                If b(5) = 11 Then
+                If response(5) = 11 Then
                   progress.Invoke(_address)
                 End If
               End Sub)

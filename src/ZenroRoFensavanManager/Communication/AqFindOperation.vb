@@ -5,8 +5,6 @@ Imports ZenroRo.Extensions
 Imports System
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Reactive
-Imports System.Reactive.Concurrency
 Imports System.Reactive.Disposables
 Imports System.Reactive.Linq
 Imports System.Threading
@@ -113,13 +111,12 @@ Namespace Communication
       End If
 
       Return Function()
-               Dim iar As IAsyncResult
                Dim arg As TRef
 
                Dim asyncSubject = New AsyncSubject(Of Tuple(Of TRef, TResult))()
 
                Try
-                 iar = begin(Sub(ar)
+                 begin(Sub(ar)
                                ' Once cancelled, the callback completes with no value and does not
                                ' call end.
                                If Not cancellationToken.IsCancellationRequested Then

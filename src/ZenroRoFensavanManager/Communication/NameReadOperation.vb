@@ -13,9 +13,9 @@ Namespace Communication
 
     Public Sub New([field] As NameField, parameter As Byte)
       ' Field 0 allows parameters 0–63 and Job allows 0–99. Other fields are not range-checked.
-      If [field] = 0 AndAlso parameter > 63 Then
+      If [field] = NameField.Parameter AndAlso parameter > Device.NumberOfTasks Then
         Throw New ArgumentException("Invalid parameter", "parameter")
-      ElseIf [field] = NameField.Job AndAlso parameter > 99 Then
+      ElseIf [field] = NameField.Job AndAlso parameter > Device.NumberOfJobs Then
         Throw New ArgumentException("Invalid parameter", "parameter")
       End If
 

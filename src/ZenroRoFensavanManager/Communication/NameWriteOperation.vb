@@ -14,9 +14,9 @@ Namespace Communication
 
 
     Public Sub New([field] As NameField, parameter As Byte, name As String)
-      If [field] = 0 AndAlso parameter > 63 Then
+      If [field] = NameField.Parameter AndAlso parameter > Device.NumberOfTasks Then
         Throw New ArgumentException("Invalid parameter", "parameter")
-      ElseIf [field] = NameField.Job AndAlso parameter > 99 Then
+      ElseIf [field] = NameField.Job AndAlso parameter > Device.NumberOfJobs Then
         Throw New ArgumentException("Invalid parameter", "parameter")
       End If
 

@@ -34,8 +34,8 @@ Namespace Communication
       Me._torqueStatus = torqueStatus
       Me._angleStatus = angleStatus
       Me._minTorque = minTorque
-      Me._maxToruqe = maxTorque
-      Me._targetToruqe = targetTorque
+      Me._maxTorque = maxTorque
+      Me._targetTorque = targetTorque
       Me._torque = torque
       Me._minAngle = minAngle
       Me._maxAngle = maxAngle
@@ -67,8 +67,8 @@ Namespace Communication
       Me._angleStatus = angleStatus
       Me._rundownAngleStatus = rundownAngleStatus
       Me._minTorque = minTorque
-      Me._maxToruqe = maxTorque
-      Me._targetToruqe = targetTorque
+      Me._maxTorque = maxTorque
+      Me._targetTorque = targetTorque
       Me._torque = torque
       Me._minAngle = minAngle
       Me._maxAngle = maxAngle
@@ -164,8 +164,8 @@ Namespace Communication
       Me._angleStatus = angleStatus
       Me._rundownAngleStatus = rundownAngleStatus
       Me._minTorque = minTorque
-      Me._maxToruqe = maxTorque
-      Me._targetToruqe = targetTorque
+      Me._maxTorque = maxTorque
+      Me._targetTorque = targetTorque
       Me._torque = torque
       Me._minAngle = minAngle
       Me._maxAngle = maxAngle
@@ -302,13 +302,13 @@ Namespace Communication
 
     Public ReadOnly Property MaxTorque As Decimal
       Get
-        Return Me._maxToruqe
+        Return Me._maxTorque
       End Get
     End Property
 
     Public ReadOnly Property TargetTorque As Decimal
       Get
-        Return Me._targetToruqe
+        Return Me._targetTorque
       End Get
     End Property
 
@@ -434,7 +434,7 @@ Namespace Communication
     Public Overrides Function ToString() As String
       ' Batch status is written as 1 for True, 0 for False and 2 for Nothing, the same numbers
       ' given to Boolean3State(1, 0, 2).
-      Return String.Format(System.Globalization.CultureInfo.InvariantCulture, _format, Me._cellId, Me._channelId, Me._controllerName, Me._vin, Me._jobId, Me._parameterId, If(Me._batchCompleted.HasValue, If(Me._batchCompleted.Value, 1, 0), 2), Me._batchSize, Me._batchCount, If(Me._ok, 1, 0), CInt(Me._torqueStatus), CInt(Me._angleStatus), CInt(Me._rundownAngleStatus), Me._minTorque, Me._maxToruqe, Me._targetToruqe, Me._torque, Me._minAngle, Me._maxAngle, Me._targetAngle, Me._angle, Me._minRundownAngle, Me._maxRundownAngle, Me._rundownAngle, Me._tighteningId, Me._jobSequenceNumber, Me._timestamp, Me._lastParameterWrite, Me._paramName, Me._torqueUnit)
+      Return String.Format(System.Globalization.CultureInfo.InvariantCulture, _format, Me._cellId, Me._channelId, Me._controllerName, Me._vin, Me._jobId, Me._parameterId, If(Me._batchCompleted.HasValue, If(Me._batchCompleted.Value, 1, 0), 2), Me._batchSize, Me._batchCount, If(Me._ok, 1, 0), CInt(Me._torqueStatus), CInt(Me._angleStatus), CInt(Me._rundownAngleStatus), Me._minTorque, Me._maxTorque, Me._targetTorque, Me._torque, Me._minAngle, Me._maxAngle, Me._targetAngle, Me._angle, Me._minRundownAngle, Me._maxRundownAngle, Me._rundownAngle, Me._tighteningId, Me._jobSequenceNumber, Me._timestamp, Me._lastParameterWrite, Me._paramName, Me._torqueUnit)
     End Function
 
     ''' <summary>
@@ -514,8 +514,8 @@ Namespace Communication
     Private ReadOnly _torqueStatus As TorqueStatus
     Private ReadOnly _angleStatus As TorqueStatus
     Private ReadOnly _minTorque As Decimal
-    Private ReadOnly _maxToruqe As Decimal
-    Private ReadOnly _targetToruqe As Decimal
+    Private ReadOnly _maxTorque As Decimal
+    Private ReadOnly _targetTorque As Decimal
     Private ReadOnly _torque As Decimal
     Private ReadOnly _minAngle As Integer
     Private ReadOnly _maxAngle As Integer

@@ -1,5 +1,4 @@
 Imports System.Windows
-Imports System.Windows.Threading
 Imports ZenroRo.Fensavan.Communication
 
 Namespace Communication

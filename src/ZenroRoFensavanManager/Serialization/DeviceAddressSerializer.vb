@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Net.Sockets
 Imports System.Xml.Linq
 Imports ZenroRo.Fensavan.Manager.Model
 

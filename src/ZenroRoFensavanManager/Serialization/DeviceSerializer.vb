@@ -107,53 +107,53 @@ Namespace Serialization
             End Using
 
             'Jobs
-            For Each aJ As XElement In element.Elements("Jobs").Elements("Job")
-                Dim index As Int32 = Int32.Parse(aJ.@index, Globalization.CultureInfo.InvariantCulture)
+            For Each xJob As XElement In element.Elements("Jobs").Elements("Job")
+                Dim index As Int32 = Int32.Parse(xJob.@index, Globalization.CultureInfo.InvariantCulture)
                 If (index < 0 OrElse index >= constructed.Jobs.Count) Then
                     Throw New Exception("Invalid job number.")
                 End If
 
                 Dim j As Model.Job = constructed.Jobs(index)
-                j.Name = aJ.Element("Name").Value
+                j.Name = xJob.Element("Name").Value
                 ' Boolean.Parse ignores case, so it accepts the "true" or "True" text that
                 ' Serialize wrote.
-                j.CountNok = Boolean.Parse(aJ.Element("CountNok").Value)
-                j.LockOnDone = Boolean.Parse(aJ.Element("LockOnDone").Value)
-                j.Repeat = Boolean.Parse(aJ.Element("Repeat").Value)
-                j.TComplete = Int32.Parse(aJ.Element("TComplete").Value, Globalization.CultureInfo.InvariantCulture)
-                j.TFirst = Int32.Parse(aJ.Element("TFirst").Value, Globalization.CultureInfo.InvariantCulture)
-                j.UseLineControl = Boolean.Parse(aJ.Element("UseLineControl").Value)
-                j.ToolLoosening = aJ.ParseEnum(Of ToolLoosening)("Loosening")
+                j.CountNok = Boolean.Parse(xJob.Element("CountNok").Value)
+                j.LockOnDone = Boolean.Parse(xJob.Element("LockOnDone").Value)
+                j.Repeat = Boolean.Parse(xJob.Element("Repeat").Value)
+                j.TComplete = Int32.Parse(xJob.Element("TComplete").Value, Globalization.CultureInfo.InvariantCulture)
+                j.TFirst = Int32.Parse(xJob.Element("TFirst").Value, Globalization.CultureInfo.InvariantCulture)
+                j.UseLineControl = Boolean.Parse(xJob.Element("UseLineControl").Value)
+                j.ToolLoosening = xJob.ParseEnum(Of ToolLoosening)("Loosening")
                 ' Clear first so the steps read from the file replace the job's existing steps
                 ' instead of adding to them.
                 j.Parameters.Clear()
-                For Each aP As XElement In aJ.Elements("Parameters").Elements("Parameter")
-                    index = Int32.Parse(aP.@index, Globalization.CultureInfo.InvariantCulture)
+                For Each xJobParameter As XElement In xJob.Elements("Parameters").Elements("Parameter")
+                    index = Int32.Parse(xJobParameter.@index, Globalization.CultureInfo.InvariantCulture)
                     ' The step points at the device's own Parameter object at that slot, so the
                     ' job and the parameter list share one instance.
                     Dim p As New Model.JobParameter(New Indexed(Of Model.Parameter)(index, constructed.Parameters(index)))
-                    p.AutoSequence = Boolean.Parse(aP.@autoSequence)
-                    p.Batch = Int32.Parse(aP.@batch, Globalization.CultureInfo.InvariantCulture)
-                    p.Socket = Int32.Parse(aP.@socket, Globalization.CultureInfo.InvariantCulture)
+                    p.AutoSequence = Boolean.Parse(xJobParameter.@autoSequence)
+                    p.Batch = Int32.Parse(xJobParameter.@batch, Globalization.CultureInfo.InvariantCulture)
+                    p.Socket = Int32.Parse(xJobParameter.@socket, Globalization.CultureInfo.InvariantCulture)
                     j.Parameters.Add(p)
                 Next
             Next
 
             'Status
-            Dim aStatus As XElement = element.Element("Status")
+            Dim xStatus As XElement = element.Element("Status")
             With constructed.Status
-                .Relays = aStatus.ParseEnum(Of RelayType)("Relays")
-                .Beep = aStatus.ParseEnum(Of BeepSetting)("Beep")
-                .CycleRelayTime = aStatus.ParseByteInvariant("Cycle")
-                .BatchRelayTime = aStatus.ParseByteInvariant("Batch")
-                .RejectRelayTime = aStatus.ParseByteInvariant("Reject")
-                .CellId = aStatus.ParseInt32Invariant("CellId")
-                .ChannelId = aStatus.ParseByteInvariant("ChannelId")
-                .ControllerName = aStatus.Element("Name").Value
-                .ControllerSerialNumber = aStatus.Element("SerialNumber").Value
+                .Relays = xStatus.ParseEnum(Of RelayType)("Relays")
+                .Beep = xStatus.ParseEnum(Of BeepSetting)("Beep")
+                .CycleRelayTime = xStatus.ParseByteInvariant("Cycle")
+                .BatchRelayTime = xStatus.ParseByteInvariant("Batch")
+                .RejectRelayTime = xStatus.ParseByteInvariant("Reject")
+                .CellId = xStatus.ParseInt32Invariant("CellId")
+                .ChannelId = xStatus.ParseByteInvariant("ChannelId")
+                .ControllerName = xStatus.Element("Name").Value
+                .ControllerSerialNumber = xStatus.Element("SerialNumber").Value
                 ' The explicit XElement conversion reads the duration text that XElement wrote for
                 ' TimeOffset in Serialize, for example PT1H30M for 1.5 hours.
-                .TimeOffset = CType(aStatus.Element("Time"), TimeSpan)
+                .TimeOffset = CType(xStatus.Element("Time"), TimeSpan)
             End With
 
             Return constructed

@@ -10,7 +10,7 @@ Namespace Serialization
 Friend Module ParameterInfoSerializer
 
     ''' <summary>
-    ''' Serializes the parameter to an XLement
+    ''' Serializes the parameter to an XElement
     ''' </summary>
     Public Function Serialize(parameter As ParameterInfo) As XElement
         If parameter Is Nothing Then
