@@ -34,7 +34,7 @@ Namespace ViewModel
                 Return _currentParameter
             End Get
             Set(value As Indexed(Of Model.Parameter))
-                ' This is a reference comparison. A different Indexed wrapper around the same job
+                ' This is a reference comparison. A different Indexed wrapper around the same parameter
                 ' still counts as a change.
                 If value IsNot _currentParameter Then
                     _currentParameter = value
